@@ -91,7 +91,7 @@ Public Class EncryptCommon
     ''' Returns False on any failed settings read or database access. Keys and modes assigned before
     ''' the failure stay as they are.
     ''' </summary>
-    Public Function InitEncrypt(ByRef kubun1 As Integer, ByRef kubun2 As Integer, ByRef kubun3 As Integer, ByRef sysKey As String, ByRef inpKey As String, ByRef outKey As String, ByRef folKey As String, ByRef togoIniPath As String) As Boolean
+    Public Function InitEncrypt(ByRef kubun1 As Integer, ByRef kubun2 As Integer, ByRef kubun3 As Integer, Optional ByRef sysKey As String = Nothing, Optional ByRef inpKey As String = Nothing, Optional ByRef outKey As String = Nothing, Optional ByRef folKey As String = Nothing, Optional ByRef togoIniPath As String = "") As Boolean
 
         Dim cn As SqlClient.SqlConnection
 
@@ -391,7 +391,7 @@ Public Class EncryptCommon
     ''' ・ファイルを読み込む。
     ''' ・暗号化を実行する。
     ''' </remarks>
-    Public Function EncryptFile(ByRef filename As String, ByRef kind As String, ByRef key As String) As Boolean
+    Public Function EncryptFile(ByRef filename As String, ByRef kind As String, Optional ByRef key As String = Nothing) As Boolean
 
         Dim xkey As String
         Dim ext As String = ".$uenc"
@@ -471,7 +471,7 @@ Public Class EncryptCommon
     ''' ・ファイルを読み込む。
     ''' ・複合化を実行する。
     ''' </remarks>
-    Public Function DecryptFile(ByRef filename As String, ByRef kind As String, ByRef key As String) As Boolean
+    Public Function DecryptFile(ByRef filename As String, ByRef kind As String, Optional ByRef key As String = Nothing) As Boolean
 
         Dim xkey As String
 
@@ -561,7 +561,7 @@ Public Class EncryptCommon
     ''' ・ディレクトリをZIP化する。
     ''' ・暗号化を実行する。
     ''' </remarks>
-    Public Function EncryptDirectory(ByRef dirname As String, ByRef filename As String, ByRef key As String) As Boolean
+    Public Function EncryptDirectory(ByRef dirname As String, ByRef filename As String, Optional ByRef key As String = Nothing) As Boolean
 
         Dim xkey As String
         If Not IsNothing(key) Then
@@ -619,7 +619,7 @@ Public Class EncryptCommon
     ''' <remarks>
     ''' ・ファイルをZIP解凍する 。
     ''' </remarks>
-    Public Function DecryptDirectory(ByRef filename As String, ByRef dirname As String, ByRef key As String) As Boolean
+    Public Function DecryptDirectory(ByRef filename As String, ByRef dirname As String, Optional ByRef key As String = Nothing) As Boolean
 
         Dim xkey As String
         If Not IsNothing(key) Then
