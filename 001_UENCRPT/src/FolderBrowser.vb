@@ -72,7 +72,11 @@ Public Class FolderBrowser
             frm.CancelButton = btnCancel
 
             AddHandler tv.BeforeExpand, Sub(sender As Object, e As TreeViewCancelEventArgs) AddChildNodes(e.Node)
-            AddHandler tv.AfterSelect, Sub(sender As Object, e As TreeViewEventArgs) lblStatus.Text = CStr(e.Node.Tag)
+            Dim selectedPath As String = ""
+            AddHandler tv.AfterSelect, Sub(sender As Object, e As TreeViewEventArgs)
+                                           selectedPath = CStr(e.Node.Tag)
+                                           lblStatus.Text = selectedPath
+                                       End Sub
 
             'ドライブを最上位に表示する
             For Each drive As String In Directory.GetLogicalDrives()
@@ -85,8 +89,8 @@ Public Class FolderBrowser
             End If
 
             Dim owner As Control = Control.FromHandle(OwnerHandle)
-            If frm.ShowDialog(owner) = DialogResult.OK AndAlso Not IsNothing(tv.SelectedNode) Then
-                Return CStr(tv.SelectedNode.Tag)
+            If frm.ShowDialog(owner) = DialogResult.OK Then
+                Return selectedPath
             End If
         End Using
 
