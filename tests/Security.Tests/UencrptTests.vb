@@ -77,6 +77,22 @@ Public Class UencrptTests
     End Sub
 
     <Fact>
+    Public Sub U2_PathsReadOnStartAndWrittenOnClose()
+        Dim ini As String = Path.Combine(Work, "UENCRPT.ini")
+        IO.File.WriteAllText(ini, "[SettingInfo]" & vbCrLf & "InputDrive=C:" & vbCrLf & "InputPath=\入力\a.txt" & vbCrLf &
+                             "OutputDrive=D:" & vbCrLf & "OutputPath=\out" & vbCrLf & "Password=ON" & vbCrLf, SJIS)
+        OpenMain()
+        Assert.Equal("C:\入力\a.txt", Ctl(Of TextBox)("txtInputFile").Text)
+        Assert.Equal("D:\out", Ctl(Of TextBox)("txtOutputFolder").Text)
+        Assert.True(Ctl(Of CheckBox)("chkUsePassword").Checked)
+        Ctl(Of TextBox)("txtInputFile").Text = "E:\新\b.txt"
+        Ctl(Of TextBox)("txtOutputFolder").Text = OutDir
+        Main.Close()
+        Assert.Equal({"[SettingInfo]", "InputDrive=E:", "InputPath=\新\b.txt", "OutputDrive=", "OutputPath=" & OutDir, "Password=ON", ""},
+                     IO.File.ReadAllText(ini, SJIS).Split({vbCrLf}, StringSplitOptions.None))
+    End Sub
+
+    <Fact>
     Public Sub U3_InputChosenByTypingDroppingOrBrowsing()
         Dim file As String = NewFile("a.txt", "x")
         OpenMain()
