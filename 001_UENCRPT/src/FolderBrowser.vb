@@ -43,7 +43,7 @@ Public Class FolderBrowser
 
             frm.Text = Title
             frm.Size = New Size(420, 480)
-            frm.StartPosition = FormStartPosition.CenterParent
+            frm.StartPosition = FormStartPosition.CenterScreen
             frm.FormBorderStyle = IIf(NewUI, FormBorderStyle.Sizable, FormBorderStyle.FixedDialog)
             frm.MinimizeBox = False
             frm.MaximizeBox = False
@@ -61,8 +61,6 @@ Public Class FolderBrowser
             btnCancel.Text = "キャンセル"
             btnCancel.DialogResult = DialogResult.Cancel
             btnCancel.Location = New Point(310, 6)
-            btnOK.Anchor = AnchorStyles.Top Or AnchorStyles.Right
-            btnCancel.Anchor = AnchorStyles.Top Or AnchorStyles.Right
             pnl.Controls.Add(btnOK)
             pnl.Controls.Add(btnCancel)
             frm.Controls.Add(tv)
@@ -86,6 +84,7 @@ Public Class FolderBrowser
             '初期フォルダまで展開する
             If Not String.IsNullOrEmpty(initialFolder) AndAlso Directory.Exists(initialFolder) Then
                 SelectFolder(tv, Path.GetFullPath(initialFolder))
+                AddHandler frm.Shown, Sub(sender As Object, e As EventArgs) tv.SelectedNode.EnsureVisible()
             End If
 
             Dim owner As Control = Control.FromHandle(OwnerHandle)
