@@ -120,7 +120,6 @@ Public Class DbTests
         Setup.AddKey("JalvaVex", Togo, 1, Setup.EncryptKey("JalvaVex", "expired"), CInt(Today.ToString("yyyyMMdd")))
         Setup.AddKubun("JalvaVex", Togo, 3, 1, 2)
         Dim ec As New JalvaVex.EncryptCommon
-        Dim fixedKey As String = CStr(GetType(JalvaVex.EncryptCommon).GetField("FIXED_KEY", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing))
         Environment.CurrentDirectory = Togo
         Using d As New Dialogs()
             Assert.True(ec.InitEncrypt(-1, 0, 0, Nothing, Nothing, Nothing, Nothing))
@@ -128,7 +127,7 @@ Public Class DbTests
         End Using
         Dim k1, k2, k3 As Integer
         Dim sys As String = "", inp As String = "", out As String = "", fol As String = ""
-        Assert.True(ec.GetEncryptKey(fixedKey, k1, k2, k3, sys, inp, out, fol))
+        Assert.True(ec.GetEncryptKey(JalvaVexTests.FixedKey, k1, k2, k3, sys, inp, out, fol))
         Assert.Equal({3, 1, 2}, {k1, k2, k3})
         Assert.Equal({"sys0", "inp1", "out2", "fol3"}, {sys, inp, out, fol})
 

@@ -37,7 +37,7 @@ Public Class JalvaVexTests
     End Sub
 
     ' 呼び出し側が持つ固定キー（クラスの定数をそのまま渡す）
-    Private Shared ReadOnly Property FixedKey As String
+    Friend Shared ReadOnly Property FixedKey As String
         Get
             Return CStr(GetType(EncryptCommon).GetField("FIXED_KEY", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing))
         End Get
