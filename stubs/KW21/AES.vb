@@ -1,7 +1,6 @@
 ' 代替ライブラリ: 連携システムの KW21.Security.AES の代わり（このプロジェクトで書いたもの）。
 ' EncryptCommon.EncryptString が書くバイト列（マスク1バイト、マスク済みIV16バイト、
 ' AES-256-CBC/PKCS7 の暗号文、キーは UTF-8 を32バイトに切詰め/ゼロ埋め）を復号する。
-Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Text
 
