@@ -503,6 +503,7 @@ Public Class EncryptCommon
                 ' DecryptDirectory reads entry names as Shift-JIS, so both sides must keep the
                 ' same encoding.
                 zip.AlternateEncoding = System.Text.Encoding.GetEncoding("shift_jis")
+                zip.AlternateEncodingUsage = Ionic.Zip.ZipOption.Always
                 zip.CompressionLevel = Ionic.Zlib.CompressionLevel.BestCompression
                 zip.UseZip64WhenSaving = Ionic.Zip.Zip64Option.AsNecessary
                 zip.Comment = ""

@@ -94,8 +94,14 @@ Public Class JalvaVexTests
         Next
         Dim k As String = NewFile("k.txt", "K")
         Assert.True(Ec.EncryptFile(k, Nothing, "explicit"))
-        Assert.False(Ec.DecryptFile(k & ".$uenc", Nothing, "wrong"))
-        Assert.Equal({"ファイル(" & k & ".$uenc)の復号化に失敗しました。"}, Boxes.Messages)
+        File.Delete(k)
+        ' 誤ったキーでもパディングが偶然正しければ復号できてしまうため、元の内容が戻らないことを確認する
+        If Ec.DecryptFile(k & ".$uenc", Nothing, "wrong") Then
+            Assert.NotEqual("K", File.ReadAllText(k, SJIS))
+        Else
+            Assert.Equal({"ファイル(" & k & ".$uenc)の復号化に失敗しました。"}, Boxes.Messages)
+            Assert.False(File.Exists(k))
+        End If
         Assert.True(Ec.DecryptFile(k & ".$uenc", Nothing, "explicit"))
     End Sub
 
@@ -105,12 +111,14 @@ Public Class JalvaVexTests
         Dim src As String = Path.Combine(Work, "src")
         Directory.CreateDirectory(Path.Combine(src, "sub"))
         File.WriteAllText(Path.Combine(src, "sub", "a.txt"), "A")
+        File.WriteAllText(Path.Combine(src, "sub", "日本語名.txt"), "日本語")
         Dim zipPath As String = Path.Combine(Work, "src.zip")
         Assert.True(Ec.EncryptDirectory(src, zipPath, Nothing))
         Dim dst As String = Path.Combine(Work, "dst")
         Assert.False(Ec.DecryptDirectory(zipPath, dst, "wrong"))
         Assert.True(Ec.DecryptDirectory(zipPath, dst, Nothing))
         Assert.Equal("A", File.ReadAllText(Path.Combine(dst, "sub", "a.txt")))
+        Assert.Equal("日本語", File.ReadAllText(Path.Combine(dst, "sub", "日本語名.txt")))
     End Sub
 
     <Fact>
@@ -143,7 +151,7 @@ Public Class JalvaVexTests
     Public Sub J7_StringsAndBase64()
         Init(2, 2, 2)
         Assert.Equal("文字列", Ec.DecryptString(Ec.EncryptString("文字列", "k"), "k"))
-        Assert.Null(Ec.DecryptString(Ec.EncryptString("文字列", "k"), "other"))
+        Assert.NotEqual("文字列", Ec.DecryptString(Ec.EncryptString("文字列", "k"), "other"))
         Dim b64 As String = Ec.EncryptBase64("base64", Nothing)
         Assert.Equal("base64", Ec.DecryptBase64(b64, "sysKey"))
         Assert.Equal("base64", Ec.DecryptBase64(b64, Nothing))
@@ -213,7 +221,7 @@ Public Class JalvaVexTests
         Init(2, 2, 2)
         Assert.Equal("キーあり", Ec.DecryptBase64Psoc(Ec.EncryptBase64("キーあり", "k"), "k"))
         Assert.Equal("キーなし", Ec.DecryptStringPsoc(Ec.EncryptString("キーなし", Nothing), Nothing))
-        Assert.Null(Ec.DecryptStringPsoc(Ec.EncryptString("キーあり", "k"), "other"))
+        Assert.NotEqual("キーあり", Ec.DecryptStringPsoc(Ec.EncryptString("キーあり", "k"), "other"))
     End Sub
 
 End Class

@@ -220,8 +220,15 @@ Public Class UencrptTests
         Dim back As String = Path.Combine(Work, "back")
         Directory.CreateDirectory(back)
         Dim enc As String = Path.Combine(OutDir, "a.txt.$uenc")
-        Assert.Equal({"ファイル(" & enc & ")の復号に失敗しました。"}, Run(enc, back, "btnDecrypt", Password("wrong")))
-        Assert.Empty(Directory.GetFiles(back))
+        Dim failed As String = "ファイル(" & enc & ")の復号に失敗しました。"
+        Dim messages As List(Of String) = Run(enc, back, "btnDecrypt", Password("wrong"))
+        ' 誤ったパスワードでもパディングが偶然正しければ復号できてしまうため、元の内容が戻らないことを確認する
+        If messages.Contains(failed) Then
+            Assert.Equal({failed}, messages)
+            Assert.Empty(Directory.GetFiles(back))
+        Else
+            Assert.NotEqual("x", IO.File.ReadAllText(Path.Combine(back, "a.txt"), SJIS))
+        End If
     End Sub
 
     <Fact>
