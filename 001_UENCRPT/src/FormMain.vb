@@ -648,6 +648,7 @@ Public Class FormMain
             ' This must match the concatenation used when encrypting, or decryption of
             ' password-protected files fails.
             Dim strPassword As String = fpw.txtPassword.Text & FIXED_SYSTEM_KEY
+            fpw.Dispose()
 
             Dim Extension As String = System.IO.Path.GetExtension(txtInputFile.Text).ToLower
 

@@ -124,7 +124,7 @@ Public Class FormPassword
         Dim legalCharacter As String = "0123456789" & _
             "abcdefghijklmnopqrstuvwxyz" & _
             "ABCDEFGHIJKLMNOPQRSTUVWXYZ" & _
-            "!""#$%&@'()*+,-./{}[]\^_|~`"
+            SymbolicCharacter
 
         For i As Integer = 1 To s.Length
             If legalCharacter.IndexOf(s.Substring(i - 1, 1)) < 0 Then

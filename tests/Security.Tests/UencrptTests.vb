@@ -204,6 +204,9 @@ Public Class UencrptTests
             Dialogs.Invoke(ok, "OnEnter", EventArgs.Empty)
             box.Text = "ｐａｓｓ"
             Dialogs.Invoke(ok, "OnEnter", EventArgs.Empty)
+            ' 半角記号は = : ; < > ? も受け付ける
+            box.Text = "pw=:;<>?"
+            Dialogs.Invoke(ok, "OnEnter", EventArgs.Empty)
             Assert.Equal({"パスワードを入力してください。", "半角の数字、英字、記号を入力してください。"}, d.Messages)
         End Using
         Assert.Same(box, fpw.ActiveControl)
