@@ -39,7 +39,7 @@ Public Class FormMain
     ''' KeyPreview is on, so the form sees keys before the focused control. Enter moves focus
     ''' forward, Shift+Enter moves it backward, and the search wraps around.
     ''' </summary>
-    Private Sub Form1_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Sub FormMain_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         'switch(キー)
         Select Case e.KeyCode
             '// Enter
@@ -76,39 +76,39 @@ Public Class FormMain
 
     End Sub
 
-    Private Sub button2_Enter(sender As Object, e As EventArgs) Handles btnRefOutputFolder.Enter
+    Private Sub btnRefOutputFolder_Enter(sender As Object, e As EventArgs) Handles btnRefOutputFolder.Enter
         forcusCtrl.GetFocusColor(btnRefOutputFolder)
     End Sub
-    Private Sub button2_Leave(sender As Object, e As EventArgs) Handles btnRefOutputFolder.Leave
+    Private Sub btnRefOutputFolder_Leave(sender As Object, e As EventArgs) Handles btnRefOutputFolder.Leave
         forcusCtrl.LostFocusColor(btnRefOutputFolder)
     End Sub
-    Private Sub button3_Enter(sender As Object, e As EventArgs) Handles btnEncrypt.Enter
+    Private Sub btnEncrypt_Enter(sender As Object, e As EventArgs) Handles btnEncrypt.Enter
         forcusCtrl.GetFocusColor(btnEncrypt)
     End Sub
-    Private Sub button3_Leave(sender As Object, e As EventArgs) Handles btnEncrypt.Leave
+    Private Sub btnEncrypt_Leave(sender As Object, e As EventArgs) Handles btnEncrypt.Leave
         forcusCtrl.LostFocusColor(btnEncrypt)
     End Sub
-    Private Sub button4_Enter(sender As Object, e As EventArgs) Handles btnDecrypt.Enter
+    Private Sub btnDecrypt_Enter(sender As Object, e As EventArgs) Handles btnDecrypt.Enter
         forcusCtrl.GetFocusColor(btnDecrypt)
     End Sub
-    Private Sub button4_Leave(sender As Object, e As EventArgs) Handles btnDecrypt.Leave
+    Private Sub btnDecrypt_Leave(sender As Object, e As EventArgs) Handles btnDecrypt.Leave
         forcusCtrl.LostFocusColor(btnDecrypt)
     End Sub
-    Private Sub button5_Enter(sender As Object, e As EventArgs) Handles btnEnd.Enter
+    Private Sub btnEnd_Enter(sender As Object, e As EventArgs) Handles btnEnd.Enter
         forcusCtrl.GetFocusColor(btnEnd)
     End Sub
-    Private Sub button5_Leave(sender As Object, e As EventArgs) Handles btnEnd.Leave
+    Private Sub btnEnd_Leave(sender As Object, e As EventArgs) Handles btnEnd.Leave
         forcusCtrl.LostFocusColor(btnEnd)
     End Sub
-    Private Sub button1_Enter(sender As Object, e As EventArgs) Handles btnRefInputFile.Enter
+    Private Sub btnRefInputFile_Enter(sender As Object, e As EventArgs) Handles btnRefInputFile.Enter
         forcusCtrl.GetFocusColor(btnRefInputFile)
     End Sub
-    Private Sub button1_Leave(sender As Object, e As EventArgs) Handles btnRefInputFile.Leave
+    Private Sub btnRefInputFile_Leave(sender As Object, e As EventArgs) Handles btnRefInputFile.Leave
         forcusCtrl.LostFocusColor(btnRefInputFile)
     End Sub
 
 #End Region
-    Private Sub button5_Click(sender As Object, e As EventArgs) Handles btnEnd.Click
+    Private Sub btnEnd_Click(sender As Object, e As EventArgs) Handles btnEnd.Click
         Me.Close()
     End Sub
 
@@ -132,7 +132,7 @@ Public Class FormMain
         tsslTime.Text = Now.ToString("H:mm")
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub FormMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
         '日時表示
         DateTimeDsp()
@@ -238,14 +238,14 @@ Public Class FormMain
         If txtOutputFolder.Text.Trim <> "" Then
             ' The output folder is stored the same way as the input: "D:\out" is saved as "D:" and
             ' "\out".
-            Dim InputFile() As String = txtOutputFolder.Text.Split(":")
-            If InputFile.Count >= 2 Then
-                Call WritePrivateProfileString("SettingInfo", "OutputDrive", InputFile(0) & ":", ".\UENCRPT.ini")
-                Call WritePrivateProfileString("SettingInfo", "OutputPath", InputFile(1), ".\UENCRPT.ini")
+            Dim OutputFolder() As String = txtOutputFolder.Text.Split(":")
+            If OutputFolder.Count >= 2 Then
+                Call WritePrivateProfileString("SettingInfo", "OutputDrive", OutputFolder(0) & ":", ".\UENCRPT.ini")
+                Call WritePrivateProfileString("SettingInfo", "OutputPath", OutputFolder(1), ".\UENCRPT.ini")
             Else
-                If InputFile.Count >= 1 Then
+                If OutputFolder.Count >= 1 Then
                     Call WritePrivateProfileString("SettingInfo", "OutputDrive", "", ".\UENCRPT.ini")
-                    Call WritePrivateProfileString("SettingInfo", "OutputPath", InputFile(0), ".\UENCRPT.ini")
+                    Call WritePrivateProfileString("SettingInfo", "OutputPath", OutputFolder(0), ".\UENCRPT.ini")
                 End If
             End If
         End If
@@ -293,9 +293,9 @@ Public Class FormMain
         ' The extension alone decides which button is active. ".$uenc" and ".zip" allow only
         ' decryption. Anything else, including a folder path, allows only encryption. ToLower
         ' makes the check case-insensitive.
-        Dim SheetName As String = System.IO.Path.GetExtension(txtInputFile.Text).ToLower
+        Dim Extension As String = System.IO.Path.GetExtension(txtInputFile.Text).ToLower
 
-        If SheetName = ".$uenc" Or SheetName = ".zip" Then
+        If Extension = ".$uenc" Or Extension = ".zip" Then
             btnEncrypt.Enabled = False
             btnEncrypt.BackColor = System.Drawing.SystemColors.Control
             btnDecrypt.Enabled = True
@@ -308,7 +308,7 @@ Public Class FormMain
         End If
     End Sub
 
-    Private Sub button1_Click(sender As Object, e As EventArgs) Handles btnRefInputFile.Click
+    Private Sub btnRefInputFile_Click(sender As Object, e As EventArgs) Handles btnRefInputFile.Click
 
         Dim InitInputFileName, InitInputDirectoryName As String
         InitInputFileName = ""
@@ -554,7 +554,7 @@ Public Class FormMain
         End If
     End Sub
 
-    Private Sub button4_Click(sender As Object, e As EventArgs) Handles btnDecrypt.Click
+    Private Sub btnDecrypt_Click(sender As Object, e As EventArgs) Handles btnDecrypt.Click
 
         If Not IO.File.Exists(txtInputFile.Text) And Not IO.Directory.Exists(txtInputFile.Text) Then
             MessageBox.Show("指定されたファイルまたはフォルダが見つかりません。", "確認画面", MessageBoxButtons.OK)

@@ -4,13 +4,13 @@ Public Class FormPassword
     Private Const ErMsgLIMIT As String = "英数字と次の記号以外は入力できません。"
     Private Const SymbolicCharacter As String = "`~!@#$%^&*()_-+={}[]\|:;""'<>,.?/"
 
-    Private Sub TextBox1_Enter(ByVal sender As System.Object, _
+    Private Sub txtPassword_Enter(ByVal sender As System.Object, _
                 ByVal e As System.EventArgs) Handles txtPassword.Enter
         'Enter 時の処理
         forcus.GetFocusColor(txtPassword)
     End Sub
 
-    Private Sub TextBox1_Leave(ByVal sender As System.Object, _
+    Private Sub txtPassword_Leave(ByVal sender As System.Object, _
             ByVal e As System.EventArgs) Handles txtPassword.Leave
         'Leave時の処理
         forcus.LostFocusColor(txtPassword)
@@ -20,7 +20,7 @@ Public Class FormPassword
     ''' Validation runs when focus reaches OK, not on click. On failure focus goes back to the
     ''' password box, and OK is not highlighted.
     ''' </summary>
-    Private Sub Button1_Enter(ByVal sender As System.Object, _
+    Private Sub btnOK_Enter(ByVal sender As System.Object, _
             ByVal e As System.EventArgs) Handles btnOK.Enter
         'Enter 時の処理
         If txtPassword.Text.Trim = "" Then
@@ -42,20 +42,20 @@ Public Class FormPassword
         forcus.GetFocusColor(btnOK)
     End Sub
 
-    Private Sub Button1_Leave(ByVal sender As System.Object, _
+    Private Sub btnOK_Leave(ByVal sender As System.Object, _
             ByVal e As System.EventArgs) Handles btnOK.Leave
         'Leave時の処理
         forcus.LostFocusColor(btnOK)
     End Sub
 
 
-    Private Sub Button2_Enter(ByVal sender As System.Object, _
+    Private Sub btnCancel_Enter(ByVal sender As System.Object, _
             ByVal e As System.EventArgs) Handles btnCancel.Enter
         'Enter 時の処理
         forcus.GetFocusColor(btnCancel)
     End Sub
 
-    Private Sub Button2_Leave(ByVal sender As System.Object, _
+    Private Sub btnCancel_Leave(ByVal sender As System.Object, _
             ByVal e As System.EventArgs) Handles btnCancel.Leave
         'Leave時の処理
         forcus.LostFocusColor(btnCancel)
