@@ -786,13 +786,13 @@ Public Class EncryptCommon
             ' giving 1 + 16 + 16 = 33 bytes. DecryptString reads exactly this layout, so the two
             ' must change together.
             Dim result As Byte() = New Byte(initialVector.Length + sEncrypted.Length) {}
-            Dim startBit(0) As Byte
+            Dim maskKey(0) As Byte
             Dim aesRandam As New System.Security.Cryptography.RNGCryptoServiceProvider()
-            aesRandam.GetBytes(startBit)
-            result(0) = startBit(0)
+            aesRandam.GetBytes(maskKey)
+            result(0) = maskKey(0)
 
             For j As Integer = 0 To BLOCK_BYTES_UBOUND
-                result(j + 1) = initialVector(j) Xor startBit(0)
+                result(j + 1) = initialVector(j) Xor maskKey(0)
             Next
 
             sEncrypted.CopyTo(result, initialVector.Length + 1)
@@ -818,7 +818,7 @@ Public Class EncryptCommon
             xkey = key
         End If
 
-        Dim IvArray As Byte
+        Dim maskKey As Byte
 
         'Bufferの読込
         Try
@@ -826,10 +826,10 @@ Public Class EncryptCommon
             Dim initialVector(BLOCK_BYTES_UBOUND) As Byte
             ' The first byte is the mask; XORing bytes 1 to 16 with it restores the IV written by
             ' EncryptString.
-            IvArray = value(0)
+            maskKey = value(0)
 
             For j As Integer = 0 To BLOCK_BYTES_UBOUND
-                initialVector(j) = value(j + 1) Xor IvArray
+                initialVector(j) = value(j + 1) Xor maskKey
             Next
 
             'cipherTextの生成
