@@ -140,9 +140,8 @@ Public Class EncryptCommon
                     Return False
                 End If
                 '主キー取得のため当日の日付情報を持つ
-                Dim today As DateTime = DateTime.Today
                 ' Only rows whose TKYOENDD is later than today's yyyyMMdd string are read.
-                Dim tToday As String = today.ToString("yyyyMMdd")
+                Dim tToday As String = DateTime.Today.ToString("yyyyMMdd")
                 con = New SqlConnection(tgbuild.ConnectionString)
                 con.Open()
                 Dim com = New SqlCommand("SELECT KBN, CRPTKEY FROM T92UA_CTRL2 WHERE TKYOENDD > @TODAY", con)
@@ -153,7 +152,7 @@ Public Class EncryptCommon
                     Dim keyString As String
                     Dim kbn As Integer
                     While dr.Read()
-                        kbn = CType(dr("KBN"), Integer)
+                        kbn = dr("KBN")
                         ' Rows with KBN outside 0 to 3 are ignored. A KBN with no row keeps the
                         ' key value the field already had.
                         If kbn < 0 Or 3 < kbn Then
@@ -219,9 +218,9 @@ Public Class EncryptCommon
                     ' Several matching rows leave the last row's values. No row leaves Kbn1 to
                     ' Kbn3 unchanged and still returns True.
                     While dr.Read()
-                        Kbn1 = CType(dr("KUBUN1"), Integer)
-                        Kbn2 = CType(dr("KUBUN2"), Integer)
-                        Kbn3 = CType(dr("KUBUN3"), Integer)
+                        Kbn1 = dr("KUBUN1")
+                        Kbn2 = dr("KUBUN2")
+                        Kbn3 = dr("KUBUN3")
                     End While
                 End Using
             Catch ex As Exception
@@ -314,8 +313,8 @@ Public Class EncryptCommon
                     Return False
                 End Try
                 Try
-                    Dim dykind As String = Path.GetFileName(filename)
-                    Dim saveFilename As String = Path.Combine(MoveDirectory, dykind)
+                    Dim baseName As String = Path.GetFileName(filename)
+                    Dim saveFilename As String = Path.Combine(MoveDirectory, baseName)
                     If File.Exists(saveFilename) Then
                         File.Delete(saveFilename)
                     End If
@@ -337,7 +336,7 @@ Public Class EncryptCommon
     Public Function EncryptFile(ByRef filename As String, ByRef kind As String, ByRef key As String) As Boolean
         ' The .$uencs extension is produced only when key is Nothing and kind is "S". A given key
         ' always yields .$uenc, even with kind "S".
-        Dim e As String = ".$uenc"
+        Dim ext As String = ".$uenc"
         Dim savekey As String
         If Not IsNothing(key) Then
             '暗号化キーの指定あり
@@ -347,7 +346,7 @@ Public Class EncryptCommon
             Select Case kind
                 Case "S"
                     savekey = FIXED_KEY
-                    e = ".$uencs"
+                    ext = ".$uencs"
                 Case "M"
                     savekey = SystemKey
                 Case "I"
@@ -385,11 +384,11 @@ Public Class EncryptCommon
         Try
             ' FileMode.Create overwrites an existing encrypted file. The plain file is left in
             ' place; DoEncryptFile deletes it.
-            fs = File.Open(filename & e, FileMode.Create, FileAccess.Write)
+            fs = File.Open(filename & ext, FileMode.Create, FileAccess.Write)
             bw = New BinaryWriter(fs)
             bw.Write(result)
         Catch ex As Exception
-            MessageBox.Show("ファイル（" & filename & e & "）の保存に失敗しました。", "確認画面", MessageBoxButtons.OK, MessageBoxIcon.None)
+            MessageBox.Show("ファイル（" & filename & ext & "）の保存に失敗しました。", "確認画面", MessageBoxButtons.OK, MessageBoxIcon.None)
             Return False
         Finally
             If bw IsNot Nothing Then
@@ -462,8 +461,8 @@ Public Class EncryptCommon
         Try
             ' The output path is the input minus its extension, and an existing file there is
             ' overwritten. For example, "a.csv.$uenc" writes "a.csv".
-            Dim re As String = filename.Substring(0, filename.Length - ext.Length)
-            sw = New StreamWriter(re, False, System.Text.Encoding.GetEncoding("shift_jis"))
+            Dim orgFilename As String = filename.Substring(0, filename.Length - ext.Length)
+            sw = New StreamWriter(orgFilename, False, System.Text.Encoding.GetEncoding("shift_jis"))
             sw.Write(str)
         Catch ex As Exception
             MessageBox.Show("ファイル(" & filename & ")の保存に失敗しました。", "確認画面", MessageBoxButtons.OK, MessageBoxIcon.None)
@@ -696,23 +695,23 @@ Public Class EncryptCommon
             '定数長分の初期化ベクトルを用意
             Dim vecs(BLOCK_BYTES - 1) As Byte
             'マスク鍵の復号化
-            Dim iv0 As Byte
+            Dim maskKey As Byte
             ' Input shorter than 17 bytes throws on these indexes and is reported as Nothing by
             ' the Catch below.
-            iv0 = value(0)
+            maskKey = value(0)
             '初期化ベクトルのマスクを解除
             For i = 0 To BLOCK_BYTES_UBOUND
-                vecs(i) = value(i + 1) Xor iv0
+                vecs(i) = value(i + 1) Xor maskKey
             Next i
             '暗号化されたデータのバイト数を調べて、そのバイト数を持つ配列を設定する
             Dim aeslen As Integer
-            ' VB array bounds are upper bounds, so aeskeys gets aeslen + 1 = value.Length - 17
+            ' VB array bounds are upper bounds, so cipherText gets aeslen + 1 = value.Length - 17
             ' elements, which is everything after the mask byte and the masked IV. For a 33-byte
             ' input, aeslen is 15 and 16 ciphertext bytes are copied.
             aeslen = value.Length - vecs.Length - 2
-            Dim aeskeys(aeslen) As Byte
+            Dim cipherText(aeslen) As Byte
             For i = 0 To aeslen
-                aeskeys(i) = value(i + 1 + vecs.Length)
+                cipherText(i) = value(i + 1 + vecs.Length)
             Next i
             'AES暗号化キーを変換
             Dim keys() As Byte = System.Text.Encoding.UTF8.GetBytes(savekey)
@@ -734,7 +733,7 @@ Public Class EncryptCommon
                 aes.IV = vecs
                 'AES復号化オブジェクトを作る
                 Dim decryptor = aes.CreateDecryptor(aes.Key, aes.IV)
-                Using ms As New MemoryStream(aeskeys)
+                Using ms As New MemoryStream(cipherText)
                     Using cs As New CryptoStream(ms, decryptor, CryptoStreamMode.Read)
                         ' StreamReader defaults to UTF-8, which matches the default StreamWriter
                         ' encoding used in EncryptString.
@@ -772,7 +771,6 @@ Public Class EncryptCommon
     '文字列を復号化する
     Public Function DecryptBase64(ByRef value As String, ByRef key As String) As String
         Dim decstrs() As Byte = Nothing
-        Dim result As String
         Try
             decstrs = Convert.FromBase64String(value)
         Catch ex As Exception
@@ -1027,7 +1025,6 @@ Public Class EncryptCommon
     '文字列を復号化する
     Public Function DecryptBase64Psoc(ByRef value As String, ByRef key As String) As String
         Dim decstrs() As Byte = Nothing
-        Dim result As String
         Try
             decstrs = Convert.FromBase64String(value)
         Catch ex As Exception
